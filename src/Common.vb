@@ -134,4 +134,19 @@ Public Class Common
         Return ParaValue
     End Function
 
+    ''' <summary>
+    ''' Appends a dated line to the log file, the 5th argument or, when that is empty, the 7th. A
+    ''' failed write is swallowed so that logging never stops an order.
+    ''' </summary>
+    Public Sub WriteLogFile(ByVal strFunctionName As String, ByVal strStackTrace As String, ByVal strErrNumber As String, ByVal strMessage As String, ByVal strLogFile As String, ByVal strDetail As String, ByVal strAltLogFile As String)
+        Try
+            If strLogFile = "" Then strLogFile = strAltLogFile
+            If strLogFile = "" Then Exit Sub
+            SyncLock GetType(Common)
+                File.AppendAllText(strLogFile, DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") & " | " & strFunctionName & " | " & strErrNumber & " | " & strMessage & " | " & strDetail & " | " & strStackTrace & Environment.NewLine)
+            End SyncLock
+        Catch ex As Exception
+        End Try
+    End Sub
+
 End Class
