@@ -603,6 +603,7 @@ Public Class Service1
                 If Actcode <> "" Then
                     Dim filesave As String = ConfigurationSettings.AppSettings("FolderLocation") & "OrderwiseResponse\OrderwiseResponseCode" & Date.Now.ToString("ddMMyyyy") & ".txt"
                     Dim sw_newfs As TextWriter = New StreamWriter(filesave, True)
+                    sw_newfs.NewLine = vbCrLf
                     sw_newfs.WriteLine(Orderno.ToString() & "|" & Actcode)
                     sw_newfs.Close()
                 End If
@@ -712,7 +713,9 @@ Public Class Service1
                             ' then makes the file lookup return an empty string, the same as an
                             ' absent order.
                             Dim filesave As String = ConfigurationSettings.AppSettings("FolderLocation") & "OrderwiseResponse\OrderwiseResponseCode" & Date.Now.ToString("ddMMyyyy") & ".txt"
+                            ' Lines end in CR LF on every platform, as GetOrderPreviousResponseCodeFromFile splits them.
                             Dim sw_newfs As TextWriter = New StreamWriter(filesave, True)
+                            sw_newfs.NewLine = vbCrLf
                             sw_newfs.WriteLine(orderno.ToString() & "|" & ActCode)
                             sw_newfs.Close()
 
