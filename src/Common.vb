@@ -29,15 +29,15 @@ Public Class Common
             Throw New ApplicationException(ex.ToString())
         Finally
             dbcmd.Dispose()
-            objcon.Close()
+            If objcon IsNot Nothing Then objcon.Close()
             objcon = Nothing
         End Try
     End Function
 
     Private Function sqlInjectionQueryCheck(ByVal query As String) As String
         Try
-            query = query.Replace("--", "")
-            query = query.Replace(";", "")
+            query = System.Text.RegularExpressions.Regex.Replace(query, "('[^']*')|--", "$1")
+            query = System.Text.RegularExpressions.Regex.Replace(query, "('[^']*')|;", "$1")
         Catch ex As System.Threading.ThreadAbortException
         Catch ex As Exception
         End Try
@@ -60,7 +60,7 @@ Public Class Common
 
             dbCmd = New SqlCommand(strSql)
             dbCmd.Connection = objcon
-            dbCmd.CommandTimeout = 1000000
+            dbCmd.CommandTimeout = commandtimeout
 
             dbAdapter = New SqlDataAdapter(dbCmd)
             dbDset = New DataSet

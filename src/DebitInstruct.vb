@@ -51,7 +51,7 @@ Public Class DebitInstruct
             Dim saveFILE As String
             XmlBuider.Append("<XML>")
             XmlBuider.Append("<MessageType DEFAULT=""1200"" DT=""numeric"" LSP=""0"" MNL=""4"" MXL=""4"" PL=""4"" PRE=""mandatory"">1200</MessageType>")
-            XmlBuider.Append("<CustID DT=""numeric"" IND=""2"" LSP=""2"" MNL=""12"" MXL=""19"" PL=""19"" PRE=""optional"">" + fsAccNo + "</CustID>")
+            XmlBuider.Append("<CustID DT=""numeric"" IND=""2"" LSP=""2"" MNL=""12"" MXL=""19"" PL=""19"" PRE=""optional"">" + System.Security.SecurityElement.Escape(fsAccNo) + "</CustID>")
             XmlBuider.Append("<ProcCode DEFAULT=""480000"" DT=""numeric"" IND=""3"" LSP=""0"" MNL=""6"" MXL=""6"" PL=""6"" PRE=""mandatory"">480000</ProcCode>")
             XmlBuider.Append("<TRANAMT DT=""numeric"" IND=""4"" LSP=""0"" MNL=""16"" MXL=""16"" PL=""16"" PRE=""mandatory"">" + fsAmount + "</TRANAMT>")
             XmlBuider.Append("<AuthNum DT=""alphabetnumericspaces"" IND=""11"" LSP=""0"" MNL=""12"" MXL=""12"" PL=""12"" PRE=""mandatory"">191007075072</AuthNum>")
@@ -60,9 +60,9 @@ Public Class DebitInstruct
             XmlBuider.Append("<FuncCode DT=""numeric"" IND=""24"" LSP=""0"" MNL=""3"" MXL=""3"" PL=""3"" PRE=""mandatory"">200</FuncCode>")
             XmlBuider.Append("<AcqInstIdenCode DT=""numeric"" IND=""32"" LSP=""2"" MNL=""1"" MXL=""11"" PL=""6"" PRE=""mandatory"">504642</AcqInstIdenCode>")
             XmlBuider.Append("<INR DT=""alphabet"" IND=""49"" LSP=""0"" MNL=""3"" MXL=""3"" PL=""3"" PRE=""mandatory"">INR</INR>")
-            XmlBuider.Append("<AccNum DT=""alphabetnumericspaces"" IND=""102"" LSP=""2"" MNL=""1"" MXL=""38"" PL="""" PRE=""mandatory"">" + "ICI        " + fsAccNo.Substring(0, 4) + "    " + fsAccNo + "</AccNum>")
-            XmlBuider.Append("<DeliveryChannelCtrlID DT=""alphabetnumericspecial"" IND=""123"" LSP=""3"" MNL=""1"" MXL=""999"" PL=""3"" PRE=""mandatory"">" + System.Configuration.ConfigurationSettings.AppSettings("DeliveryChannelCtrlID") + "</DeliveryChannelCtrlID>")
-            XmlBuider.Append("<AddnDataPvt125 MXL=""999"" MNL=""1"" DT=""alphabetnumericspecialspaces"" PL=""720"" LSP=""3"" IND=""125"" PRE=""optional"">" + Narration + " </AddnDataPvt125>")
+            XmlBuider.Append("<AccNum DT=""alphabetnumericspaces"" IND=""102"" LSP=""2"" MNL=""1"" MXL=""38"" PL="""" PRE=""mandatory"">" + System.Security.SecurityElement.Escape("ICI        " + Left(fsAccNo, 4) + "    " + fsAccNo) + "</AccNum>")
+            XmlBuider.Append("<DeliveryChannelCtrlID DT=""alphabetnumericspecial"" IND=""123"" LSP=""3"" MNL=""1"" MXL=""999"" PL=""3"" PRE=""mandatory"">" + System.Security.SecurityElement.Escape(System.Configuration.ConfigurationSettings.AppSettings("DeliveryChannelCtrlID")) + "</DeliveryChannelCtrlID>")
+            XmlBuider.Append("<AddnDataPvt125 MXL=""999"" MNL=""1"" DT=""alphabetnumericspecialspaces"" PL=""720"" LSP=""3"" IND=""125"" PRE=""optional"">" + System.Security.SecurityElement.Escape(Narration) + " </AddnDataPvt125>")
             XmlBuider.Append("</XML>")
 
             saveFILE = System.Configuration.ConfigurationSettings.AppSettings("FolderLocation") + "DebitRequestXML.txt"

@@ -13,12 +13,12 @@ Public Class GetBalance
         Dim XmlBuider As New StringBuilder
         XmlBuider.Append("<XML>")
         XmlBuider.Append("<MessageType DEFAULT=""1200"" DT=""numeric"" LSP=""0"" MNL=""4"" MXL=""4"" PL=""4"" PRE=""mandatory"">1200</MessageType>")
-        XmlBuider.Append("<CustID DT=""numeric"" IND=""2"" LSP=""2"" MNL=""12"" MXL=""19"" PL=""19"" PRE=""optional"">" + fsAccNo + "</CustID>")
+        XmlBuider.Append("<CustID DT=""numeric"" IND=""2"" LSP=""2"" MNL=""12"" MXL=""19"" PL=""19"" PRE=""optional"">" + System.Security.SecurityElement.Escape(fsAccNo) + "</CustID>")
         XmlBuider.Append("<ProcCode DEFAULT=""310000"" DT=""numeric"" IND=""3"" LSP=""0"" MNL=""6"" MXL=""6"" PL=""6"" PRE=""mandatory"">310000</ProcCode>")
         XmlBuider.Append("<TRANAMT DT=""numeric"" IND=""4"" LSP=""0"" MNL=""16"" MXL=""16"" PL=""16"" PRE=""mandatory"">" + fsAmount + "</TRANAMT>")
         XmlBuider.Append("<LocalTxnDtTime DT=""numeric"" IND=""12"" LSP=""0"" MNL=""14"" MXL=""14"" PL=""14"" PRE=""mandatory"">" + DateTime.Now.ToString("yyyyMMddHHmmss") + "</LocalTxnDtTime>")
-        XmlBuider.Append("<AccNum DT=""alphabetnumericspaces"" IND=""102"" LSP=""2"" MNL=""1"" MXL=""38"" PL="""" PRE=""mandatory"">" + fsAccNo + "</AccNum>")
-        XmlBuider.Append("<DeliveryChannelCtrlID DT=""alphabetnumericspecial"" IND=""123"" LSP=""3"" MNL=""1"" MXL=""999"" PL=""3"" PRE=""mandatory"">" + System.Configuration.ConfigurationSettings.AppSettings("DeliveryChannelCtrlID") + "</DeliveryChannelCtrlID>")
+        XmlBuider.Append("<AccNum DT=""alphabetnumericspaces"" IND=""102"" LSP=""2"" MNL=""1"" MXL=""38"" PL="""" PRE=""mandatory"">" + System.Security.SecurityElement.Escape(fsAccNo) + "</AccNum>")
+        XmlBuider.Append("<DeliveryChannelCtrlID DT=""alphabetnumericspecial"" IND=""123"" LSP=""3"" MNL=""1"" MXL=""999"" PL=""3"" PRE=""mandatory"">" + System.Security.SecurityElement.Escape(System.Configuration.ConfigurationSettings.AppSettings("DeliveryChannelCtrlID")) + "</DeliveryChannelCtrlID>")
         XmlBuider.Append("</XML>")
         Try
             Dim sk As New Sockets()

@@ -646,15 +646,13 @@ Public Class Service1
                     ' when the cache returned an empty string.
                     If (ActCode = Nothing) Then
                         Dim Amount As Decimal = Nothing
-                        ' The amount is parsed through Single and scaled by 100, so 1500.5 becomes
-                        ' 150050. If parsing fails, TryParse sets the Single to 0 and 0 is sent.
+                        ' The amount is parsed as Decimal and scaled by 100 to whole paise, so 1500.5
+                        ' becomes 150050. If parsing fails, TryParse sets the amount to 0 and 0 is sent.
                         If (Not String.IsNullOrEmpty(Convert.ToString(OrderAmount).Replace(",", ""))) Then
-                            Dim viSingle As Single = CType(Amount, Single)
-                            Single.TryParse(Convert.ToString(OrderAmount).Replace(",", ""), viSingle)
-                            Amount = CType(viSingle, Decimal)
+                            Decimal.TryParse(Convert.ToString(OrderAmount).Replace(",", ""), Amount)
 
                             If (Amount > 0) Then
-                                Amount = Amount * 100
+                                Amount = Decimal.Truncate(Amount * 100)
                             End If
 
                         End If
@@ -789,6 +787,7 @@ Public Class Service1
             objcom.WriteLogFile("GetBankBalance", "", "0", " Source : " & "GetBankBalance Success:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
 
         Catch ex As Exception
+            objcom.DisposeCommandObject(objSQLCom)
             objcom.WriteLogFile("GetBankBalance", "", "0", ex.Message & " Source : ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
         End Try
 
@@ -825,6 +824,7 @@ Public Class Service1
 
             If (intIntegrationStatus = CoreBankingIntegrationLib.CoreBankingIntegrationLib.clsCoreBankingIntegration.enuIntegrationStatus.Failure) Then
                 objcom.WriteLogFile("ProcessOrderInCoreBanking", "", "0", " Source : " & "ProcessOrderInCoreBanking Failure:" & strError, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+                objcom.DisposeCommandObject(objSQLCom)
                 Return False
             End If
 
@@ -832,6 +832,7 @@ Public Class Service1
             objcom.WriteLogFile("ProcessOrderInCoreBanking", "", "0", " Source : " & "ProcessOrderInCoreBanking Success:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
             Return True
         Catch ex As Exception
+            objcom.DisposeCommandObject(objSQLCom)
             objcom.WriteLogFile("ProcessOrderInCoreBanking", "", "0", ex.Message & " Source : ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
             Return False
         End Try

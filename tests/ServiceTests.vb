@@ -58,11 +58,13 @@ Public Class ServiceTests
     <Test>
     Public Sub DebitThroughTheSwitchAcceptsTheOrderAndRecordsItsReplies()
         Dim decBefore As Decimal = SwitchBalance(RichAccount)
-        Dim intOrder As Integer = AddOrder(RichAccount, 150.25D)
+        ' A lakh with paise is sent whole, and markup in the narration is escaped.
+        Dim intOrder As Integer = AddOrder(RichAccount, 100000.01D)
+        Sql("update hdr_mforder set lname = 'Rao & Sons' where OrderNo = @OrderNo", "@OrderNo", intOrder)
         Tick(New Service1())
         Assert.AreEqual("A|000", Status(intOrder))
-        Assert.AreEqual(decBefore - 150.25D, SwitchBalance(RichAccount))
-        StringAssert.IsMatch("^R:<XML><MessageType DEFAULT=""1200"".*<ProcCode [^>]*>480000</ProcCode><TRANAMT [^>]*>15025.*</XML> P:<XML>.*<ActCode>000</ActCode></XML>$", Packets(intOrder))
+        Assert.AreEqual(decBefore - 100000.01D, SwitchBalance(RichAccount))
+        StringAssert.IsMatch("^R:<XML><MessageType DEFAULT=""1200"".*<ProcCode [^>]*>480000</ProcCode><TRANAMT [^>]*>10000001</TRANAMT>.*>S-Rao &amp; Sons-P1-.*</XML> P:<XML>.*<ActCode>000</ActCode></XML>$", Packets(intOrder))
         StringAssert.Contains(intOrder.ToString() & "|000", File.ReadAllText(strResponseFile))
         StringAssert.Contains("<AccountName>Asha Rao</AccountName>", File.ReadAllText(strFolder & "RequestXML.txt"))
         StringAssert.Contains("| GetBalance Executed |", File.ReadAllText(ConfigurationSettings.AppSettings("ErrorLog")))
@@ -73,9 +75,11 @@ Public Class ServiceTests
         Dim decBefore As Decimal = SwitchBalance(PoorAccount)
         Dim intShort As Integer = AddOrder(PoorAccount, 5000D)
         Dim intUnknown As Integer = AddOrder("999999999999", 10D)
+        Dim intTooShort As Integer = AddOrder("123", 10D)
         Tick(New Service1())
         Assert.AreEqual("C|116", Status(intShort))
         Assert.AreEqual("N|114", Status(intUnknown))
+        Assert.AreEqual("N|114", Status(intTooShort))
         Assert.AreEqual(decBefore, SwitchBalance(PoorAccount))
     End Sub
 
