@@ -646,10 +646,9 @@ Public Class Service1
                     ' when the cache returned an empty string.
                     If (ActCode = Nothing) Then
                         Dim Amount As Decimal = Nothing
-                        ' The amount is parsed as Decimal and scaled by 100 to whole paise, so 1500.5
-                        ' becomes 150050. If parsing fails, TryParse sets the amount to 0 and 0 is sent.
+                        ' The order amount is scaled by 100 to whole paise, so 1500.5 becomes 150050.
                         If (Not String.IsNullOrEmpty(Convert.ToString(OrderAmount).Replace(",", ""))) Then
-                            Decimal.TryParse(Convert.ToString(OrderAmount).Replace(",", ""), Amount)
+                            Amount = OrderAmount
 
                             If (Amount > 0) Then
                                 Amount = Decimal.Truncate(Amount * 100)
