@@ -49,9 +49,7 @@ Public Class Common
         Dim dbCmd As New SqlCommand
         Dim dbAdapter As SqlDataAdapter
         Dim dbDset As DataSet
-        Dim tblDallay As New DataTable
-        Dim tblDallay1 As New DataTable
-        Dim ftblDallay As New DataTable
+        Dim tblResult As New DataTable
 
         Try
             objcon = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("DbConnectionStringMain"))
@@ -67,9 +65,9 @@ Public Class Common
 
             dbAdapter.Fill(dbDset, strTableName)
 
-            tblDallay = dbDset.Tables(strTableName)
+            tblResult = dbDset.Tables(strTableName)
 
-            GetTableBySqlQuery = tblDallay
+            GetTableBySqlQuery = tblResult
 
         Catch ex1 As System.Threading.ThreadAbortException
         Catch ex As Exception
