@@ -385,31 +385,15 @@ Public Class Service1
     ''' the balance becomes 0 and the name empty.
     ''' </summary>
     Sub ReadXML(ByVal fsXmlContent As String)
-        Dim strResult As New StringBuilder
         Dim strAvailableBalance As String = String.Empty
-        Dim strResultError As New StringBuilder
-        Dim strFromAcctSecCode As New StringBuilder
-        Dim strSplitAcct As String = String.Empty
-        Dim strAvailBal As String = String.Empty
-        Dim strACurrency As String = String.Empty
-        Dim strCatCode As String = String.Empty
-        Dim strODLimit As String = String.Empty
-        Dim strIntCode As String = String.Empty
-        Dim strAMtStructure As String = String.Empty
-        Dim strRelAcctStruct As String = String.Empty
-        Dim strFCRBal As String = String.Empty
         Dim strAcctName As String = String.Empty
-        Dim strEffAvBal As String = String.Empty
-        Dim strCurrNameCode As String = String.Empty
-        Dim strFromAcct As New StringBuilder
-        Dim strFromSpltAcct As New StringBuilder
         Dim doc As New XmlDocument
 
         objcom.WriteLogFile("Inside Read XML", "", "", "Start Read XML = ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
         ' Malformed XML throws here, uncaught, and ends the current order in SaveSIPOrder's
         ' per-row Catch.
         doc.LoadXml(fsXmlContent)
-        objcom.WriteLogFile("Checking", "Check", "0", doc.InnerXml.ToString, "", "", "")
+        objcom.WriteLogFile("Checking", "Check", "0", doc.InnerXml, "", "", "")
         Dim xnList As XmlNodeList
         xnList = doc.SelectNodes("/XML/AddnDataPvt48/ActBalance")
         For Each xn As XmlNode In xnList
