@@ -16,8 +16,8 @@ Public Class DebitInstruct
 
             strPacketDetail = FormXML(fsAccNo, fsAmount, Narration)
 
-            PortNumber = Convert.ToInt32(Convert.ToString(System.Configuration.ConfigurationSettings.AppSettings("TRAN_PORT")))
-            serverIP = Convert.ToString(System.Configuration.ConfigurationSettings.AppSettings("TRAN_IP"))
+            PortNumber = Convert.ToInt32(System.Configuration.ConfigurationSettings.AppSettings("TRAN_PORT"))
+            serverIP = System.Configuration.ConfigurationSettings.AppSettings("TRAN_IP")
 
             objcom.ExecQuiery("uspInsertMFOrderPacketDetail @OrderNo='" & orderno.ToString() & "',@OrderDate='" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.ff") & "', @Transactiontype='B' ,@PacketType='R' ,@PacketDetail= '" & strPacketDetail.Replace("'", "''") & "',@ApplicationType='SIP Recurring Service',@Source='MF'")
 

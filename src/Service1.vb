@@ -284,7 +284,7 @@ Public Class Service1
                                                                        & Convert.ToString(dtmain.Rows(rowcntr)("Productcode")) _
                                                                        & "-" & Convert.ToString(dtmain.Rows(rowcntr)("OrderNo")) & "/" _
                                                                        & Convert.ToString(dtmain.Rows(rowcntr)("OrderDate"))
-                            objcom.WriteLogFile("Narration", "", "", "Narration = " & Convert.ToString(NarrationStr), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+                            objcom.WriteLogFile("Narration", "", "", "Narration = " & NarrationStr, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
 
                             ' 13 routes the order through the core banking library for both
                             ' balance and transfer. Any other ID uses the GetBalance and
@@ -324,7 +324,7 @@ Public Class Service1
                                 ' The returned string is the bank's balance reply as XML, which
                                 ' LogXML and ReadXML consume below.
                                 balResp = objBalance.GetAccBalance(AccountNo, Convert.ToString(OrderAmount), OrderNoSIP, OrderDate)
-                                objcom.WriteLogFile("GetBalance Executed", "", "", "AccountNo = " & Convert.ToString(AccountNo), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+                                objcom.WriteLogFile("GetBalance Executed", "", "", "AccountNo = " & AccountNo, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                                 ' Next the reply is appended to RequestXML.txt and parsed by
                                 ' ReadXML. A reply that is not well-formed XML makes LoadXml
                                 ' throw, and the row's Catch then skips the debit for this order.
@@ -355,7 +355,7 @@ Public Class Service1
 
                 Catch ex As Exception
                     ' Logs the row index and AccountNo, then continues with the next row.
-                    objcom.WriteLogFile("Error In Loop " + Convert.ToString(rowcntr), "", "", ex.Message & " : AccountNo = " & Convert.ToString(AccountNo), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+                    objcom.WriteLogFile("Error In Loop " + Convert.ToString(rowcntr), "", "", ex.Message & " : AccountNo = " & AccountNo, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                 End Try
             Next rowcntr
         Catch ex As Exception
@@ -402,7 +402,7 @@ Public Class Service1
                 ' Strips the plus sign and round-trips through Double, so +00012345.67 becomes
                 ' 12345.67. A missing AvailableBalance child or a non-numeric value is caught and
                 ' gives 0.
-                strAvailableBalance = Convert.ToString(Convert.ToDouble(Convert.ToString(xn("AvailableBalance").InnerText).Replace("+", "")))
+                strAvailableBalance = Convert.ToString(Convert.ToDouble(xn("AvailableBalance").InnerText.Replace("+", "")))
             Catch ex As Exception
                 strAvailableBalance = "0"
                 objcom.WriteLogFile("Error in getbalance", "", "", ex.Message, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
@@ -422,14 +422,14 @@ Public Class Service1
 
         Next
 
-        objcom.WriteLogFile("Available Balance", "", "", "Balance = " & Convert.ToString(strAvailableBalance), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+        objcom.WriteLogFile("Available Balance", "", "", "Balance = " & strAvailableBalance, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
         ' No ActBalance node leaves the string empty, which would fail Convert.ToDecimal below, so
         ' it is set to 0.
         If String.IsNullOrEmpty(strAvailableBalance) Then
             strAvailableBalance = "0"
         End If
 
-        objcom.WriteLogFile("Available Balance", "", "", "Balance = " & Convert.ToString(strAvailableBalance), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+        objcom.WriteLogFile("Available Balance", "", "", "Balance = " & strAvailableBalance, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
         AccountBalance = Convert.ToDecimal(strAvailableBalance)
         objcom.WriteLogFile("Checking", "Check", "0", "WorkingFine", "", "", ConfigurationSettings.AppSettings("ErrorLog"))
         AccountName = strAcctName
@@ -641,7 +641,7 @@ Public Class Service1
                         End If
                         objcom.WriteLogFile("LI Amount", "", "", "LI Amount = " & Convert.ToString(Amount), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                         Dim objDebitIns = New DebitInstruct
-                        ResponseXML = objDebitIns.PassDebitInstruct(Convert.ToString(AccountNo), Convert.ToString(Amount), Narration, orderno, ODate, objcon)
+                        ResponseXML = objDebitIns.PassDebitInstruct(AccountNo, Convert.ToString(Amount), Narration, orderno, ODate, objcon)
                         objDebitIns = Nothing
                         Try
                             ' Any exception in this block is swallowed and leaves ActCode as last
@@ -708,7 +708,7 @@ Public Class Service1
                         ' string literals. This P packet is what the first check in a later call
                         ' finds, so after this insert the order is no longer debited or updated by
                         ' this method.
-                        objcom.ExecQuiery("uspInsertMFOrderPacketDetail @OrderNo='" & Convert.ToString(orderno) & "',@OrderDate='" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss.ff") & "', @Transactiontype='" & Convert.ToString(trantype).Replace("'", "''") & "' ,@PacketType='P' ,@PacketDetail= '" & Convert.ToString(ResponseXML).Replace("'", "''") & "',@ApplicationType='SIP Recurring Service',@Source='MF'")
+                        objcom.ExecQuiery("uspInsertMFOrderPacketDetail @OrderNo='" & Convert.ToString(orderno) & "',@OrderDate='" & DateTime.Now().ToString("yyyy-MM-dd HH:mm:ss.ff") & "', @Transactiontype='" & trantype.Replace("'", "''") & "' ,@PacketType='P' ,@PacketDetail= '" & ResponseXML.Replace("'", "''") & "',@ApplicationType='SIP Recurring Service',@Source='MF'")
                     End If
                 End If
                 ' Reached from the file, cache and new-debit paths, but not when a P packet
@@ -728,15 +728,15 @@ Public Class Service1
 
 
         If responseCode = "000" Then
-            objcom.ExecQuiery("usp_update_mforder_portal @status='A',@responsecode='" & Convert.ToString(responseCode).Replace("'", "''") & "',@orderno=" & Convert.ToString(orderno))
+            objcom.ExecQuiery("usp_update_mforder_portal @status='A',@responsecode='" & responseCode.Replace("'", "''") & "',@orderno=" & Convert.ToString(orderno))
         ElseIf responseCode = "116" Then
 
 
-            objcom.ExecQuiery("usp_update_mforder_portal @status='C',@responsecode='" & Convert.ToString(responseCode).Replace("'", "''") & "',@orderno=" & Convert.ToString(orderno))
+            objcom.ExecQuiery("usp_update_mforder_portal @status='C',@responsecode='" & responseCode.Replace("'", "''") & "',@orderno=" & Convert.ToString(orderno))
         Else
 
 
-            objcom.ExecQuiery("usp_update_mforder_portal @status='N',@responsecode='" & Convert.ToString(responseCode).Replace("'", "''") & "',@orderno=" & Convert.ToString(orderno))
+            objcom.ExecQuiery("usp_update_mforder_portal @status='N',@responsecode='" & responseCode.Replace("'", "''") & "',@orderno=" & Convert.ToString(orderno))
             objcom.WriteLogFile("Transaction Unsucessful for Account " & AccountNo.ToString, "", "0", " Source : ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
         End If
 
