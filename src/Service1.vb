@@ -537,21 +537,21 @@ Public Class Service1
             objcom.WriteLogFile("GetOrderPreviousResponseCodeFromDataset:5", "", "5", " Dataset Table Count : " & dsorderprocess.Tables.Count.ToString() & "", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
             For dtinc = 0 To dsorderprocess.Tables.Count - 1
                 objcom.WriteLogFile("GetOrderPreviousResponseCodeFromDataset:dsloop:" & dtinc.ToString(), "", "6", " Dataset Table Count : " & dsorderprocess.Tables.Count.ToString() & "", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
-                For Each _dsOrderProcess As DataRow In dsorderprocess.Tables(dtinc).Select("OrderNo = " & Orderno.ToString())
+                For Each drOrderProcess As DataRow In dsorderprocess.Tables(dtinc).Select("OrderNo = " & Orderno.ToString())
                     ' Once a code is held, a later row with an empty code is ignored so it cannot
                     ' wipe it; otherwise the row's code replaces the held one. For example, rows
                     ' (000, XML a) then (empty, XML b) leave 000 and a.
-                    If (Actcode <> "" And _dsOrderProcess("ResponseCode").ToString() = "") Then
+                    If (Actcode <> "" And drOrderProcess("ResponseCode").ToString() = "") Then
 
                     Else
                         ' Both branches take the row's XML whenever it is non-empty, so the last
                         ' non-empty XML seen is kept.
-                        If (ResponseXML = "" And _dsOrderProcess("ResponseXML").ToString() <> "") Then
-                            ResponseXML = _dsOrderProcess("ResponseXML").ToString()
-                        ElseIf (ResponseXML <> "" And _dsOrderProcess("ResponseXML").ToString() <> "") Then
-                            ResponseXML = _dsOrderProcess("ResponseXML").ToString()
+                        If (ResponseXML = "" And drOrderProcess("ResponseXML").ToString() <> "") Then
+                            ResponseXML = drOrderProcess("ResponseXML").ToString()
+                        ElseIf (ResponseXML <> "" And drOrderProcess("ResponseXML").ToString() <> "") Then
+                            ResponseXML = drOrderProcess("ResponseXML").ToString()
                         End If
-                        Actcode = _dsOrderProcess("ResponseCode").ToString()
+                        Actcode = drOrderProcess("ResponseCode").ToString()
                     End If
                     objcom.WriteLogFile("GetOrderPreviousResponseCodeFromDataset:1" & dtinc.ToString(), "", "1", " Orderno : " & Orderno & ": Response:" & Actcode & "", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                 Next
@@ -569,10 +569,10 @@ Public Class Service1
                     Actcode = GetCodeFromResponseXML(ResponseXML)
                     objcom.WriteLogFile("GetOrderPreviousResponseCodeFromDataset:3", "", "3", " Orderno : " & Orderno & ": Response:" & Actcode & "", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
 
-                    Dim _dsOrderProcessUpdate() As DataRow = dsorderprocess.Tables(OrderTableName).Select("OrderNo = " & Orderno.ToString())
+                    Dim drOrderProcessUpdate() As DataRow = dsorderprocess.Tables(OrderTableName).Select("OrderNo = " & Orderno.ToString())
                     Dim rowfindupdate As Integer
-                    For rowfindupdate = 0 To _dsOrderProcessUpdate.Length - 1
-                        Dim dr = _dsOrderProcessUpdate(rowfindupdate)
+                    For rowfindupdate = 0 To drOrderProcessUpdate.Length - 1
+                        Dim dr = drOrderProcessUpdate(rowfindupdate)
                         dr("ResponseXML") = ResponseXML
                         dr("ResponseCode") = Actcode
                     Next
@@ -668,12 +668,12 @@ Public Class Service1
                                     dsorderprocess.Tables("OrderProcess").Rows.Add(row)
                                 Else
 
-                                    Dim _dsOrderProcess As New DataView(dsorderprocess.Tables(OrderTableName))
-                                    _dsOrderProcess.RowFilter = "OrderNo = " & orderno.ToString()
-                                    If _dsOrderProcess.Count > 0 Then
-                                        Dim _dsOrderProcessUpdate() As DataRow = dsorderprocess.Tables(OrderTableName).Select("OrderNo = " & orderno.ToString())
-                                        For rowfindupdate = 0 To _dsOrderProcessUpdate.Length - 1
-                                            Dim dr = _dsOrderProcessUpdate(rowfindupdate)
+                                    Dim dvOrderProcess As New DataView(dsorderprocess.Tables(OrderTableName))
+                                    dvOrderProcess.RowFilter = "OrderNo = " & orderno.ToString()
+                                    If dvOrderProcess.Count > 0 Then
+                                        Dim drOrderProcessUpdate() As DataRow = dsorderprocess.Tables(OrderTableName).Select("OrderNo = " & orderno.ToString())
+                                        For rowfindupdate = 0 To drOrderProcessUpdate.Length - 1
+                                            Dim dr = drOrderProcessUpdate(rowfindupdate)
                                             dr("ResponseXML") = ResponseXML
                                             dr("ResponseCode") = ActCode
                                         Next
@@ -749,7 +749,7 @@ Public Class Service1
     ''' </summary>
     Private Function GetBankBalance(ByVal strUCCCode As String, ByVal strBankAccountNo As String, ByVal strUser As String) As Decimal
 
-        Dim strAccountBalance As Decimal = Decimal.Zero
+        Dim decAccountBalance As Decimal = Decimal.Zero
         Dim strError As String = ""
         objSQLCom = objcom.GetCommandObject()
 
@@ -759,11 +759,11 @@ Public Class Service1
             Dim decBankBalance As Decimal
             decBankBalance = objCoreBanking.BalanceEnquiry(strUCCCode, strBankAccountNo, strUser, intIntegrationStatus, strError)
 
-            strAccountBalance = decBankBalance.ToString
+            decAccountBalance = decBankBalance
 
             If (intIntegrationStatus = CoreBankingIntegrationLib.CoreBankingIntegrationLib.clsCoreBankingIntegration.enuIntegrationStatus.Failure) Then
                 objcom.WriteLogFile("GetBankBalance", "", "0", " Source : " & "GetBankBalance Failure:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
-                strAccountBalance = 0
+                decAccountBalance = 0
             End If
             objcom.DisposeCommandObject(objSQLCom)
 
@@ -774,7 +774,7 @@ Public Class Service1
             objcom.WriteLogFile("GetBankBalance", "", "0", ex.Message & " Source : ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
         End Try
 
-        Return strAccountBalance
+        Return decAccountBalance
 
     End Function
 
