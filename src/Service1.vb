@@ -502,13 +502,13 @@ Public Class Service1
                 ' Converting the two-character CR LF string to a Char keeps only CR, so the split
                 ' is on CR alone. For example, 101|000 CR LF 102|116 CR LF splits into 101|000, LF
                 ' 102|116 and a lone LF.
-                Dim sDocLines() As String = fileStr.Split(New Char() {CType(vbCr + New String(vbLf.ToCharArray), Char)})
+                Dim sDocLines() As String = fileStr.Split(New Char() {CType(vbCrLf, Char)})
                 For Each sLine As String In sDocLines
                     Try
                         ' The LF left at the start of each line is removed before the exact
                         ' comparison; any line that throws is skipped by the inner Catch.
-                        If (sLine.Split(New Char() {CType("|", Char)})(0).ToString().Replace(vbLf, "") = Orderno) Then
-                            actcode = sLine.Split(New Char() {CType("|", Char)})(1)
+                        If (sLine.Split("|"c)(0).Replace(vbLf, "") = Orderno) Then
+                            actcode = sLine.Split("|"c)(1)
                             objcom.WriteLogFile("GetOrderPreviousResponseCodeFromFile:1", "", "1", " Orderno : " & Orderno & ": Response:" & actcode & "", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                         End If
                     Catch ex As Exception
