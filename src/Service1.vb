@@ -629,15 +629,10 @@ Public Class Service1
                     ' In VB string comparison Nothing equals an empty string, so this is also true
                     ' when the cache returned an empty string.
                     If (ActCode = Nothing) Then
-                        Dim Amount As Decimal = Nothing
+                        Dim Amount As Decimal = OrderAmount
                         ' The order amount is scaled by 100 to whole paise, so 1500.5 becomes 150050.
-                        If (Not String.IsNullOrEmpty(Convert.ToString(OrderAmount).Replace(",", ""))) Then
-                            Amount = OrderAmount
-
-                            If (Amount > 0) Then
-                                Amount = Decimal.Truncate(Amount * 100)
-                            End If
-
+                        If (Amount > 0) Then
+                            Amount = Decimal.Truncate(Amount * 100)
                         End If
                         objcom.WriteLogFile("LI Amount", "", "", "LI Amount = " & Convert.ToString(Amount), ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                         Dim objDebitIns = New DebitInstruct
@@ -756,10 +751,7 @@ Public Class Service1
         Try
 
             objCoreBanking = New CoreBankingIntegrationLib.CoreBankingIntegrationLib.clsCoreBankingIntegration(intIntegrationID, objSQLCom)
-            Dim decBankBalance As Decimal
-            decBankBalance = objCoreBanking.BalanceEnquiry(strUCCCode, strBankAccountNo, strUser, intIntegrationStatus, strError)
-
-            decAccountBalance = decBankBalance
+            decAccountBalance = objCoreBanking.BalanceEnquiry(strUCCCode, strBankAccountNo, strUser, intIntegrationStatus, strError)
 
             If (intIntegrationStatus = CoreBankingIntegrationLib.CoreBankingIntegrationLib.clsCoreBankingIntegration.enuIntegrationStatus.Failure) Then
                 objcom.WriteLogFile("GetBankBalance", "", "0", " Source : " & "GetBankBalance Failure:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
