@@ -757,13 +757,13 @@ Public Class Service1
                 objcom.WriteLogFile("GetBankBalance", "", "0", " Source : " & "GetBankBalance Failure:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
                 decAccountBalance = 0
             End If
-            objcom.DisposeCommandObject(objSQLCom)
 
             objcom.WriteLogFile("GetBankBalance", "", "0", " Source : " & "GetBankBalance Success:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
 
         Catch ex As Exception
-            objcom.DisposeCommandObject(objSQLCom)
             objcom.WriteLogFile("GetBankBalance", "", "0", ex.Message & " Source : ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
+        Finally
+            objcom.DisposeCommandObject(objSQLCom)
         End Try
 
         Return decAccountBalance
@@ -799,17 +799,16 @@ Public Class Service1
 
             If (intIntegrationStatus = CoreBankingIntegrationLib.CoreBankingIntegrationLib.clsCoreBankingIntegration.enuIntegrationStatus.Failure) Then
                 objcom.WriteLogFile("ProcessOrderInCoreBanking", "", "0", " Source : " & "ProcessOrderInCoreBanking Failure:" & strError, ConfigurationSettings.AppSettings("ErrorLog"), "", "")
-                objcom.DisposeCommandObject(objSQLCom)
                 Return False
             End If
 
-            objcom.DisposeCommandObject(objSQLCom)
             objcom.WriteLogFile("ProcessOrderInCoreBanking", "", "0", " Source : " & "ProcessOrderInCoreBanking Success:", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
             Return True
         Catch ex As Exception
-            objcom.DisposeCommandObject(objSQLCom)
             objcom.WriteLogFile("ProcessOrderInCoreBanking", "", "0", ex.Message & " Source : ", ConfigurationSettings.AppSettings("ErrorLog"), "", "")
             Return False
+        Finally
+            objcom.DisposeCommandObject(objSQLCom)
         End Try
 
     End Function
